@@ -17,7 +17,7 @@ Public Class CKsefRead
             If lResultOt.BResult Then
                 ' A register with Ksef switched off counts as success, so KsefReadAllEw moves on
                 ' to the next register instead of stopping.
-                If Not IsNothing(lDb.Ewidencja.Config) AndAlso (lDb.Ewidencja.Config.Ksef = CEwidencjaConfig.EKsef.NotActive) Then
+                If Not IsNothing(lDb.Ewidencja.Config) AndAlso (lDb.Ewidencja.Config.Ksef = CApp.YesNo.No) Then
                     AddToLog("KsefReadEw. Ewidencja: " & lEwidencja.Nazwa & ". Brak konfiguracji Ksef. ")
                     Return New CResultSuccess
                 End If

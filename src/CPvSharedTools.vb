@@ -5,7 +5,7 @@ Public Class CPvSharedTools
                                            , lKontekst As CDokumentKsef.EKontekst _
                                            , lDataOd As Date, lDataDo As Date) As CZadanieKsef
     Dim r As New CZadanieKsef(lDb) With {
-     .Action = CZadanieKsef.EAction.None _
+     .Action = lAction _
      , .KontekstOdczyt = lKontekst _
      , .DataOd = lDataOd _
      , .DataDo = lDataDo

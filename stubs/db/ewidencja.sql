@@ -1,0 +1,108 @@
+-- Stand-in for a register's database (PVKsiegi_<Symbol>_<Rok>) of the main accounting program, in MariaDB.
+-- SQL Server's datetimeoffset columns are TIMESTAMP(6) here; the SqlClient stand-in reads them as DateTimeOffset.
+CREATE TABLE tbUsers (
+  Id INT AUTO_INCREMENT PRIMARY KEY,
+  CrDateTime DATETIME(6) NOT NULL,
+  UpDateTime DATETIME(6) NOT NULL,
+  OwnerId INT NOT NULL DEFAULT 0,
+  Nazwa VARCHAR(255) NOT NULL,
+  Opis VARCHAR(255) NOT NULL DEFAULT '',
+  Haslo VARCHAR(255) NOT NULL DEFAULT '',
+  KsefLoginType INT NOT NULL DEFAULT 0,
+  KsefToken TEXT NOT NULL,
+  XadesPersonalCertName VARCHAR(500) NOT NULL DEFAULT '',
+  KsefRefreshToken TEXT NOT NULL,
+  KsefRefreshTokenValidUntil DATETIME(6) NOT NULL
+);
+CREATE TABLE tbGlobalConfig (
+  Id INT AUTO_INCREMENT PRIMARY KEY,
+  CrDateTime DATETIME(6) NOT NULL,
+  UpDateTime DATETIME(6) NOT NULL,
+  OwnerId INT NOT NULL DEFAULT 0,
+  DbVersion VARCHAR(50) NOT NULL DEFAULT '',
+  FirmaNazwa VARCHAR(255) NOT NULL DEFAULT '',
+  FirmaNip VARCHAR(20) NOT NULL DEFAULT '',
+  Ksef INT NOT NULL DEFAULT 0,
+  KsefServiceName VARCHAR(50) NOT NULL DEFAULT '',
+  KsefServiceUrl VARCHAR(255) NOT NULL DEFAULT '',
+  KsefApp VARCHAR(255) NOT NULL DEFAULT ''
+);
+CREATE TABLE tbZadaniaKsef (
+  Id INT AUTO_INCREMENT PRIMARY KEY,
+  CrDateTime DATETIME(6) NOT NULL,
+  UpDateTime DATETIME(6) NOT NULL,
+  OwnerId INT NOT NULL DEFAULT 0,
+  Data DATETIME(6) NOT NULL,
+  DataRozpoczecia DATETIME(6) NOT NULL,
+  DataZakonczenia DATETIME(6) NOT NULL,
+  Status INT NOT NULL DEFAULT 0,
+  ResultCode INT NOT NULL DEFAULT 0,
+  ResultMessage TEXT NOT NULL,
+  Log LONGTEXT NOT NULL,
+  Silent TINYINT(1) NOT NULL DEFAULT 1,
+  UserName VARCHAR(255) NOT NULL DEFAULT '',
+  Action INT NOT NULL DEFAULT 0,
+  KontekstOdczyt INT NOT NULL DEFAULT 1,
+  DataOd DATETIME(6) NOT NULL,
+  DataDo DATETIME(6) NOT NULL
+);
+CREATE TABLE tbDokumentyZadaniaKsef (
+  Id INT AUTO_INCREMENT PRIMARY KEY,
+  CrDateTime DATETIME(6) NOT NULL,
+  UpDateTime DATETIME(6) NOT NULL,
+  OwnerId INT NOT NULL DEFAULT 0,
+  IdZadania INT NOT NULL,
+  RodzajDokumentu INT NOT NULL DEFAULT 0,
+  IdDokumentu INT NOT NULL DEFAULT -1,
+  Xml LONGTEXT NOT NULL
+);
+CREATE TABLE tbDokumentyKsef (
+  Id INT AUTO_INCREMENT PRIMARY KEY,
+  CrDateTime DATETIME(6) NOT NULL,
+  UpDateTime DATETIME(6) NOT NULL,
+  OwnerId INT NOT NULL DEFAULT 0,
+  Guid CHAR(36) NOT NULL,
+  StatusWew INT NOT NULL DEFAULT 0,
+  Kontekst INT NOT NULL DEFAULT 0,
+  DataWyslaniaOdebrania DATETIME(6) NOT NULL,
+  Xml LONGTEXT NOT NULL,
+  HtmlPreview LONGTEXT NOT NULL,
+  BuyerIdentifierType INT NOT NULL DEFAULT 0,
+  BuyerIdentifierValue VARCHAR(100) NOT NULL DEFAULT '',
+  BuyerName VARCHAR(512) NOT NULL DEFAULT '',
+  SellerNip VARCHAR(20) NOT NULL DEFAULT '',
+  SellerName VARCHAR(512) NOT NULL DEFAULT '',
+  AcquisitionDate TIMESTAMP(6) NOT NULL,
+  AuthorizedSubjectNip VARCHAR(20) NOT NULL DEFAULT '',
+  AuthorizedSubjectName VARCHAR(512) NOT NULL DEFAULT '',
+  AuthorizedSubjectRole INT NOT NULL DEFAULT 0,
+  Currency VARCHAR(3) NOT NULL DEFAULT '',
+  FormCodeSchemaVersion VARCHAR(50) NOT NULL DEFAULT '',
+  FormCodeSystemCode VARCHAR(50) NOT NULL DEFAULT '',
+  FormCodeValue VARCHAR(50) NOT NULL DEFAULT '',
+  GrossAmount DECIMAL(18,2) NOT NULL DEFAULT 0,
+  HasAttachment TINYINT(1) NOT NULL DEFAULT 0,
+  HashOfCorrectedInvoice VARCHAR(100) NULL,
+  InvoiceHash VARCHAR(100) NOT NULL DEFAULT '',
+  InvoiceNumber VARCHAR(255) NOT NULL DEFAULT '',
+  InvoiceType INT NOT NULL DEFAULT 0,
+  InvoicingDate TIMESTAMP(6) NOT NULL,
+  InvoicingMode INT NOT NULL DEFAULT 0,
+  IsSelfInvoicing TINYINT(1) NOT NULL DEFAULT 0,
+  IssueDate TIMESTAMP(6) NOT NULL,
+  KsefNumber VARCHAR(50) NOT NULL,
+  NetAmount DECIMAL(18,2) NOT NULL DEFAULT 0,
+  PermanentStorageDate TIMESTAMP(6) NOT NULL,
+  VatAmount DECIMAL(18,2) NOT NULL DEFAULT 0
+);
+CREATE TABLE tbDokumentyKsefThirdSubjects (
+  Id INT AUTO_INCREMENT PRIMARY KEY,
+  CrDateTime DATETIME(6) NOT NULL,
+  UpDateTime DATETIME(6) NOT NULL,
+  OwnerId INT NOT NULL DEFAULT 0,
+  IdDokumentuKsef INT NOT NULL,
+  IdentifierType INT NOT NULL DEFAULT 0,
+  IdentifierValue VARCHAR(100) NOT NULL DEFAULT '',
+  Name VARCHAR(512) NOT NULL DEFAULT '',
+  Role INT NOT NULL DEFAULT 0
+);
