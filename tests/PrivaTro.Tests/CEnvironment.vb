@@ -36,6 +36,7 @@ Public Class CEnvironment
         mvarService.StandardOutput.ReadLine()
         Settings = CMainSettings.Load(InBin("example/settings.json"))
         Settings.KsefServiceUrl = KsefUrl
+        Reset()
     End Sub
 
     Public Shared Function InBin(lName As String) As String
@@ -66,7 +67,13 @@ Public Class CEnvironment
     Public Function AddPersonalCertificate(lNip As String) As String
         Dim lGenerator As New RsaKeyPairGenerator
         lGenerator.Init(New KeyGenerationParameters(New SecureRandom(), 2048))
-        Dim lKey = lGenerator.GenerateKeyPair()
+        Dim lKey As AsymmetricCipherKeyPair
+        Dim lParameters As RSAParameters
+        ' Mono reads a stored key back only when none of its parts starts with a zero byte.
+        Do
+            lKey = lGenerator.GenerateKeyPair()
+            lParameters = DotNetUtilities.ToRSAParameters(CType(lKey.Private, RsaPrivateCrtKeyParameters))
+        Loop While {lParameters.D, lParameters.P, lParameters.Q, lParameters.DP, lParameters.DQ, lParameters.InverseQ}.Any(Function(b) b(0) = 0)
         Dim lName As New Org.BouncyCastle.Asn1.X509.X509Name("CN=Jan Testowy " & Guid.NewGuid().ToString("N") & ",SERIALNUMBER=TINPL-" & lNip)
         Dim lCertGenerator As New Org.BouncyCastle.X509.X509V3CertificateGenerator
         lCertGenerator.SetSerialNumber(Org.BouncyCastle.Math.BigInteger.ValueOf(DateTime.UtcNow.Ticks))
@@ -79,7 +86,7 @@ Public Class CEnvironment
 
         Dim lContainer = BitConverter.ToString(SHA256.Create().ComputeHash(lCertificate.GetTbsCertificate())).Replace("-", "")
         Using lCsp As New RSACryptoServiceProvider(New CspParameters With {.KeyContainerName = lContainer})
-            lCsp.ImportParameters(DotNetUtilities.ToRSAParameters(CType(lKey.Private, RsaPrivateCrtKeyParameters)))
+            lCsp.ImportParameters(lParameters)
             lCsp.PersistKeyInCsp = True
         End Using
         Dim lStore As New X509Store(StoreLocation.CurrentUser)
