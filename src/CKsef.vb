@@ -36,7 +36,7 @@ Public Class CKsef
     Private Const STATUS_POLL_LIMIT As Integer = 120
 
     Public ReadOnly Tokens As New CTokens
-    Private mvarLog As Action(Of String)
+    Private ReadOnly mvarLog As Action(Of String)
     Private mvarHttpClient As HttpClient
     Private mvarKsefClient As KSeFClient
     Private mvarCryptographyService As CryptographyService
