@@ -54,6 +54,8 @@ Public Class CDb
                 mvarCnn.Dispose()
             End If
             mvarCnn = Nothing
+            mvarTrans = False
+            mvarDbTran = Nothing
         End Try
 
         Return lObjRet
@@ -207,10 +209,8 @@ Public Class CDb
 
         lObjSqlCmd = CreateCommand()
         lObjSqlCommand.PrepareSqlCommand(lObjSqlCmd)
+        ' Nothing when the query fails, so callers tell a failure from an empty result.
         lDtbl = GetDataTable(lObjSqlCmd)
-        If IsNothing(lDtbl) Then
-            lDtbl = New DataTable
-        End If
         Return lDtbl
     End Function
 
@@ -275,7 +275,7 @@ Public Class CDb
             End If
 
         Catch ex As Exception
-            lIdx = Nothing
+            Throw
         Finally
             If Not IsNothing(lObjCmd) Then
                 lObjCmd.Dispose()
@@ -317,6 +317,10 @@ Public Class CDb
             End If
 
             Try
+                If Trans Then
+                    lObjCmd.Transaction = DbTran
+                End If
+
                 lSqlDtAdp = New SqlDataAdapter
                 lObjCmd.Connection = mvarCnn
                 If Right(Trim(lObjCmd.CommandText), 1) <> ";" Then
@@ -387,10 +391,12 @@ Public Class CDb
             If mvarTrans Then
                 lObjCmd.Transaction = mvarDbTran
             End If
-            lRetObject = lObjCmd.ExecuteScalar
+            Dim lValue As Object = lObjCmd.ExecuteScalar
 
-            If IsDBNull(lRetObject) Then
+            If IsDBNull(lValue) Then
                 lRetObject = Nothing
+            Else
+                lRetObject = lValue
             End If
 
         Catch ex As Exception

@@ -40,13 +40,13 @@ Public Class CEwidencja
                     With lEwidencja
                         Dim lRow As DataRow = lAdoTable.Rows(0)
                         .Symbol = lRow("Symbol")
-                        .Nazwa = lRow("Nazwa")
-                        .Miejscowosc = lRow("Miejscowosc")
-                        .Ulica = lRow("Ulica")
-                        .Poczta = lRow("Poczta")
-                        .Telefon = lRow("Telefon")
-                        .Email = lRow("Email")
-                        .Nip = lRow("Nip")
+                        .Nazwa = lRow("Nazwa").ToString
+                        .Miejscowosc = lRow("Miejscowosc").ToString
+                        .Ulica = lRow("Ulica").ToString
+                        .Poczta = lRow("Poczta").ToString
+                        .Telefon = lRow("Telefon").ToString
+                        .Email = lRow("Email").ToString
+                        .Nip = lRow("Nip").ToString
                         .Rok = lRow("Rok")
                         ' Computer, server and credentials are copied from the caller. Only the
                         ' database name changes, to the ledger's own database.

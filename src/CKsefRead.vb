@@ -11,8 +11,8 @@ Public Class CKsefRead
         Dim lResult As CBaseResult = New CResultError("KsefReadEw() Nieznany błąd.")
 
         AddToLog("KsefReadEw. Ewidencja: " & lEwidencja.Nazwa & ", Użytkownik: " & lUserName & ", Kontekst: " & lKontekst)
+        Dim lDb = New CDb
         Try
-            Dim lDb = New CDb
             Dim lResultOt = lDb.OtworzEwidencje(lEwidencja, lUserName, lUserPwd)
             If lResultOt.BResult Then
                 ' A register with Ksef switched off counts as success, so KsefReadAllEw moves on
@@ -99,13 +99,14 @@ Public Class CKsefRead
                     ' KsefReadAllEw's message identifies which register failed.
                     lResult = New CResultError(lEwidencja.Symbol & ", Rok: " & lEwidencja.Rok & ", Użytkownik: " & lUserName & ", " & lResult.Description)
                 End If
-
-                lDb.ZamknijEwidencje()
             Else
                 lResult = New CResultError("Nie można otworzyć ewidencji. Symbol: " & lEwidencja.Symbol & ", Rok: " & lEwidencja.Rok & ", Użytkownik: " & lUserName & ", " & lResultOt.Description)
             End If
         Catch ex As Exception
             Return New CResultError(ex)
+        Finally
+            ' Every return above, early ones included, closes the register.
+            lDb.ZamknijEwidencje()
         End Try
 
         Return lResult
@@ -169,11 +170,11 @@ Public Class CKsefRead
     End Sub
 
     Private Async Function KsefReadAsync(lDb As CDb, lKsefParams As CKsefReadParams, lKsefReadEwLog As CKsefReadEwLog) As Task(Of CBaseResult)
+        ' CKsef writes through this callback, so its messages end up in the per-register log
+        ' stored with the task.
+        Dim lKsef = New CKsef(AddressOf lKsefReadEwLog.WriteToLog)
         Try
             Dim lResult As CBaseResult = New CResultSuccess
-            ' CKsef writes through this callback, so its messages end up in the per-register log
-            ' stored with the task.
-            Dim lKsef = New CKsef(AddressOf lKsefReadEwLog.WriteToLog)
 #Region "Logowanie"
             'Inicjalizacja polaczen
             lResult = Await lKsef.Initialize(lKsefParams.KsefUrl, Nothing)
@@ -218,13 +219,12 @@ Public Class CKsefRead
             End If
 #End Region
 
-            lKsef.Dispose()
-            lKsef = Nothing
-
             Return lResult
 
         Catch ex As Exception
             Return New CResultError(ex)
+        Finally
+            lKsef.Dispose()
         End Try
 
 

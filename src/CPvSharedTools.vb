@@ -125,13 +125,13 @@ Public Class CPvSharedTools
           ' shorter than the table.
           Try
             aEwidencja.Symbol = xRow.Item("Symbol")
-            aEwidencja.Nazwa = xRow.Item("Nazwa")
-            aEwidencja.Miejscowosc = xRow.Item("Miejscowosc")
-            aEwidencja.Ulica = xRow.Item("Ulica")
-            aEwidencja.Poczta = xRow.Item("Poczta")
-            aEwidencja.Telefon = xRow.Item("Telefon")
-            aEwidencja.Email = xRow.Item("Email")
-            aEwidencja.Nip = xRow.Item("Nip")
+            aEwidencja.Nazwa = xRow.Item("Nazwa").ToString
+            aEwidencja.Miejscowosc = xRow.Item("Miejscowosc").ToString
+            aEwidencja.Ulica = xRow.Item("Ulica").ToString
+            aEwidencja.Poczta = xRow.Item("Poczta").ToString
+            aEwidencja.Telefon = xRow.Item("Telefon").ToString
+            aEwidencja.Email = xRow.Item("Email").ToString
+            aEwidencja.Nip = xRow.Item("Nip").ToString
             aEwidencja.Rok = xRow.Item("Rok")
 
             aEwidencja.LogOnInfo = New CLogOnInfo

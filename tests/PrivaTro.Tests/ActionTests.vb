@@ -29,6 +29,7 @@ Public Class ActionTests
         Dim lRet = New CKsefRead().KsefReadAllEw(2026, Env.Settings.UserName, Env.Settings.UserPassword, CDokumentKsef.EKontekst.Nabywca, CEnvironment.DataOd, CEnvironment.DataDo)
         Assert.True(lRet.BResult, lRet.Description)
         Assert.Equal("Pobrano 2 nowych dokumentów.", lRet.Description)
+        Assert.Equal(0, OpenConnections("PVKsiegi_WM2_2026"))
 
         Dim lDb = Env.Open("SM1")
         Dim lDoc As New CDokumentKsef(lDb)
@@ -52,6 +53,33 @@ Public Class ActionTests
         Assert.Contains("Logowanie tokenem KSeF", lTasks(0).Log)
         Assert.Contains("Odświeżanie tokenu", lTasks(1).Log)
         Assert.Empty(Tasks(Env.Open("WM2")))
+    End Sub
+
+    ''' <summary>
+    ''' Connections to the database still open on the server once the pools have let theirs go.
+    ''' </summary>
+    Private Function OpenConnections(lDatabase As String) As Integer
+        MySqlConnector.MySqlConnection.ClearAllPools()
+        Using lCnn As New MySqlConnector.MySqlConnection(Env.Settings.AdminConnection & ";Pooling=false")
+            lCnn.Open()
+            Dim lCmd = New MySqlConnector.MySqlCommand("SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE DB = @Db", lCnn)
+            lCmd.Parameters.AddWithValue("@Db", lDatabase)
+            For lTry = 1 To 20
+                If CInt(lCmd.ExecuteScalar()) = 0 Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Return CInt(lCmd.ExecuteScalar())
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub KsefReadAllEwFailsWhenTheRegistersCannotBeListed()
+        Using lKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(MainProgram.MainProgram.REG_PATH)
+            lKey.SetValue("Database", "PVKsiegi_WM2_2026")
+        End Using
+        Dim lRet = New CKsefRead().KsefReadAllEw(2026, Env.Settings.UserName, Env.Settings.UserPassword, CDokumentKsef.EKontekst.Nabywca, CEnvironment.DataOd, CEnvironment.DataDo)
+        Assert.False(lRet.BResult)
+        Assert.Equal("Nie można utworzyć listy ewidencji.", lRet.Description)
     End Sub
 
     <Fact>
