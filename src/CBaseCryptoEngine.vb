@@ -63,9 +63,10 @@ Public MustInherit Class CBaseCryptoEngine
         If lText <> "" Then
             Try
                 ' A new encryptor is made on each call from the provider's current key and IV.
-                Dim lCryptoTransform = mvarProvider.CreateEncryptor
-                Dim lBytes = mvarEncoding.GetBytes(lText)
-                lEncryptedBytes = lCryptoTransform.TransformFinalBlock(lBytes, 0, lBytes.Length)
+                Using lCryptoTransform = mvarProvider.CreateEncryptor
+                    Dim lBytes = mvarEncoding.GetBytes(lText)
+                    lEncryptedBytes = lCryptoTransform.TransformFinalBlock(lBytes, 0, lBytes.Length)
+                End Using
                 Return True
             Catch ex As Exception
 
@@ -78,10 +79,11 @@ Public MustInherit Class CBaseCryptoEngine
         ' lBytes must not be Nothing, because Length is read outside the Try.
         If lBytes.Length > 0 Then
             Try
-                Dim lCryptoTransform = mvarProvider.CreateDecryptor
-                ' A wrong key, wrong IV or bad padding throws here and turns into False.
-                Dim lDecryptedBytes() As Byte = lCryptoTransform.TransformFinalBlock(lBytes, 0, lBytes.Length)
-                lDecryptedString = mvarEncoding.GetString(lDecryptedBytes)
+                Using lCryptoTransform = mvarProvider.CreateDecryptor
+                    ' A wrong key, wrong IV or bad padding throws here and turns into False.
+                    Dim lDecryptedBytes() As Byte = lCryptoTransform.TransformFinalBlock(lBytes, 0, lBytes.Length)
+                    lDecryptedString = mvarEncoding.GetString(lDecryptedBytes)
+                End Using
                 Return True
             Catch ex As Exception
 

@@ -317,11 +317,11 @@ Public MustInherit Class CBaseDbObject
 
     Try
       lInt32Result = CInt(lCmd.ExecuteScalar)
-      ' Returns MAX+1, or 1 when the table is empty, the maximum is not positive, or the query
-      ' fails. Example: max 41 gives 42.
+      ' Returns MAX+1, or 1 when the table is empty or the maximum is not positive. A failed query
+      ' throws. Example: max 41 gives 42.
       If lInt32Result <= 0 Then lInt32Result = 1 Else lInt32Result = lInt32Result + 1
     Catch ex As Exception
-      lInt32Result = 1
+      Throw
     Finally
       lCmd = Nothing
     End Try
@@ -343,11 +343,11 @@ Public MustInherit Class CBaseDbObject
 
     Try
       lInt32Result = CInt(lCmd.ExecuteScalar)
-      ' Returns MIN-1, or -1 when the minimum is zero or above, or the query fails. Example: min
+      ' Returns MIN-1, or -1 when the minimum is zero or above. A failed query throws. Example: min
       ' -3 gives -4.
       If lInt32Result >= 0 Then lInt32Result = -1 Else lInt32Result = lInt32Result - 1
     Catch ex As Exception
-      lInt32Result = -1
+      Throw
     Finally
       lCmd = Nothing
     End Try
@@ -631,7 +631,10 @@ Public MustInherit Class CBaseDbObject
 
     lRet = BeforeUpdate(lSqlCommandType)
 
-    If Not lRet.BResult Then Return lRet
+    If Not lRet.BResult Then
+      lObjCmd.Dispose()
+      Return lRet
+    End If
 
     ' Leaves only the parameters that PrepareSqlCommand adds.
     lObjCmd.Parameters.Clear()
@@ -639,7 +642,7 @@ Public MustInherit Class CBaseDbObject
     PrepareSqlCommand(lObjCmd, lSqlCommandType)
 
     Try
-      If Me.Id = 0 Then
+      If lSqlCommandType = SqlCommandType.SqlCommandTypeInsert Then
         ' The table's Id must be an identity column. SCOPE_IDENTITY returns the Id created by this
         ' insert, and that becomes Me.Id.
         lObjCmd.CommandText += ";SELECT SCOPE_IDENTITY();"
@@ -699,6 +702,7 @@ Public MustInherit Class CBaseDbObject
 
       lRet = BeforeUpdate(lSqlCommandType)
       If Not lRet.BResult Then
+        lObjCmd.Dispose()
         Return lRet
       End If
 

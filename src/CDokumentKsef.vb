@@ -192,7 +192,7 @@ Public Class CDokumentKsef
                 lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@Xml", Xml))
                 lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@HtmlPreview", HtmlPreview))
                 lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@BuyerIdentifierType", BuyerIdentifierType))
-                lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@BuyerIdentifierValue", BuyerIdentifierValue))
+                lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@BuyerIdentifierValue", If(BuyerIdentifierValue, "")))
                 lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@BuyerName", BuyerName))
                 lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@SellerNip", SellerNip))
                 lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@SellerName", SellerName))
@@ -368,8 +368,8 @@ Public Class CDokumentKsef
                         ' as the foreign key.
                         lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@IdDokumentuKsef", Me.Parent.Id))
                         lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@IdentifierType", Me.IdentifierType))
-                        lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@IdentifierValue", Me.IdentifierValue))
-                        lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@Name", Me.Name))
+                        lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@IdentifierValue", If(Me.IdentifierValue, "")))
+                        lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@Name", If(Me.Name, "")))
                         lObjCmd.Parameters.Add(New SqlClient.SqlParameter("@Role", Me.Role))
                 End Select
             End Sub

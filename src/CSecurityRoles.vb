@@ -262,6 +262,7 @@ Public Class CSecurityRoles
 
         lObjSecRoles.Add(New CSecurityRole(lDb, CSecurityRoles.eRoleValue.GlobalGlosyIkm, "Głosowania - pobieranie z IKM do wszystkich ewidencji", "Pozwala pobierać głosy z IKM do wszystkich ewidencji jednocześnie."))
         'środki trwałe
+        lObjSecRoles.Add(New CSecurityRole(lDb, CSecurityRoles.eRoleValue.MnuSrodkiTrwale, "Menu - Środki trwałe", "Określa dostęp do menu 'Środki trwałe'."))
         lObjSecRoles.Add(New CSecurityRole(lDb, CSecurityRoles.eRoleValue.STDefiniowanie, "Środki trwałe - definiowanie", "Określa dostęp do definiowania funkcjonalności środków trwałych."))
         lObjSecRoles.Add(New CSecurityRole(lDb, CSecurityRoles.eRoleValue.STSrodkiTrwale, "Środki trwałe - dokumenty, tabela", "Określa dostęp do dokumentów i tabeli środków trwałych."))
 
@@ -299,7 +300,7 @@ Public Class CSecurityRoles
                 Return lObjRole
             End If
         Next
-        Return lObjRole
+        Return Nothing
     End Function
 
 #End Region

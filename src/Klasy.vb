@@ -69,9 +69,8 @@ Public Class CTest
       Return New CResultError(xRet.Description)
     End If
 
-    ' Reached when authentication or fetching fails, so their own error description is replaced by
-    ' this message.
-    Return New CResultError("Brak faktur")
+    ' Reached when authentication or fetching fails, with that step's own error description.
+    Return New CResultError(xRet.Description)
   End Function
 
   Private Async Sub BtCertyfikaty()

@@ -59,15 +59,42 @@ Public Class DbTests
     End Sub
 
     <Fact>
-    Public Sub RolledBackSaveLeavesNoRow()
+    Public Sub SaveIsReadInsideItsTransactionAndLeavesNoRowWhenRolledBack()
         Dim lDb = Env.Open("SM1")
         Dim lDoc = NewDocument(lDb, "9999999999-20261110-0000000000BB-02")
         lDoc.BeginTrans()
         Assert.True(lDoc.Save().BResult)
+        Dim lTable As DataTable = Nothing
+        Dim lRet = lDb.FillDataTable(New CSqlCommand("SELECT KsefNumber", "tbDokumentyKsef", ""), lTable)
+        Assert.True(lRet.BResult, lRet.Description)
+        Assert.Equal(lDoc.KsefNumber, lTable.Rows(0)("KsefNumber"))
         lDoc.RollbackTrans()
         Assert.Equal(0, lDoc.Id)
         Assert.False(CDokumentKsef.Exist(lDoc.KsefNumber, lDb))
         Assert.Equal(0, CInt(lDb.ExecuteScalar("SELECT COUNT(*) FROM tbDokumentyKsefThirdSubjects")))
+
+        Dim lBytes = New Byte() {1}
+        lRet = lDb.ExecuteScalar(New CSqlCommand("SELECT NULL", "", ""), lBytes)
+        Assert.True(lRet.BResult, lRet.Description)
+        Assert.Null(lBytes)
+    End Sub
+
+    <Fact>
+    Public Sub BuyerWithoutIdentifierValueAndThirdSubjectWithoutNameAreSaved()
+        Dim lDb = Env.Open("SM1")
+        Dim lDoc = NewDocument(lDb, "9999999999-20261110-0000000000DD-04")
+        lDoc.BuyerIdentifierType = CDokumentKsef.EBuyerIdentifierType.None
+        lDoc.BuyerIdentifierValue = Nothing
+        lDoc.ThirdSubjects.Add(New CDokumentKsef.CThirdSubjects.CThirdSubject(lDb) With {.Role = 1})
+        Dim lRet = lDoc.Save()
+        Assert.True(lRet.BResult, lRet.Description)
+        Dim lRead As New CDokumentKsef(lDb)
+        Assert.True(lRead.Fill(lDoc.Id).BResult)
+        Assert.Equal("", lRead.BuyerIdentifierValue)
+        Dim lSubject = lRead.ThirdSubjects.Cast(Of CDokumentKsef.CThirdSubjects.CThirdSubject)().Last()
+        Assert.Equal(3, lRead.ThirdSubjects.Count)
+        Assert.Equal("", lSubject.IdentifierValue)
+        Assert.Equal("", lSubject.Name)
     End Sub
 
     <Fact>
@@ -91,6 +118,19 @@ Public Class DbTests
 
         lStale.ResultMessage = "Nieaktualne"
         Assert.False(lStale.Save().BResult)
+
+        Dim lTemporary = CPvSharedTools.CreateZadanieKsef(lDb, CZadanieKsef.EAction.Read, CDokumentKsef.EKontekst.Nabywca, CEnvironment.DataOd, CEnvironment.DataDo)
+        lTemporary.Id = -1
+        Assert.True(lTemporary.Save().BResult)
+        Assert.True(lTemporary.Id > lTask.Id)
+        Assert.True(New CZadanieKsef(lDb).Fill(lTemporary.Id).BResult)
+    End Sub
+
+    <Fact>
+    Public Sub SecurityRolesHoldTheFixedAssetsMenuAndFindNoRoleThatIsMissing()
+        Dim lRoles = CSecurityRoles.GetAllRoles(Nothing)
+        Assert.Equal(CSecurityRoles.eRoleValue.MnuSrodkiTrwale, lRoles.GetSecurityRole(CSecurityRoles.eRoleValue.MnuSrodkiTrwale).RoleValue)
+        Assert.Null(lRoles.GetSecurityRole(CSecurityRoles.eRoleValue.None))
     End Sub
 
     ''' <summary>A corrective invoice with two third subjects, made as a download makes it.</summary>
