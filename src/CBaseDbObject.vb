@@ -320,8 +320,6 @@ Public MustInherit Class CBaseDbObject
       ' Returns MAX+1, or 1 when the table is empty or the maximum is not positive. A failed query
       ' throws. Example: max 41 gives 42.
       If lInt32Result <= 0 Then lInt32Result = 1 Else lInt32Result = lInt32Result + 1
-    Catch ex As Exception
-      Throw
     Finally
       lCmd = Nothing
     End Try
@@ -346,8 +344,6 @@ Public MustInherit Class CBaseDbObject
       ' Returns MIN-1, or -1 when the minimum is zero or above. A failed query throws. Example: min
       ' -3 gives -4.
       If lInt32Result >= 0 Then lInt32Result = -1 Else lInt32Result = lInt32Result - 1
-    Catch ex As Exception
-      Throw
     Finally
       lCmd = Nothing
     End Try

@@ -274,8 +274,6 @@ Public Class CDb
                 lIdx = Nothing
             End If
 
-        Catch ex As Exception
-            Throw
         Finally
             If Not IsNothing(lObjCmd) Then
                 lObjCmd.Dispose()
