@@ -603,7 +603,7 @@ Public MustInherit Class CBaseDbObject
     Dim lObjCmd As Microsoft.Data.SqlClient.SqlCommand
     Dim lRet As CRet
     ' Keeps the timestamp from before this Save so it can be put back if AfterUpdate fails.
-    Dim lLngNewUpDateTimeCount As Date = mvarUpDateTime
+    Dim lOldUpDateTime As Date = mvarUpDateTime
     Dim lSqlCommandType As SqlCommandType
 
     lRet = Validate(eValidateType.Save)
@@ -661,7 +661,7 @@ Public MustInherit Class CBaseDbObject
       If Not lRet.BResult Then
         ' Only the in-memory timestamp is restored here. The row written above is not reverted by
         ' this method.
-        mvarUpDateTime = lLngNewUpDateTimeCount
+        mvarUpDateTime = lOldUpDateTime
       End If
     Catch ex As Exception
       If lSqlCommandType = SqlCommandType.SqlCommandTypeInsert Then

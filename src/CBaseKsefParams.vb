@@ -6,7 +6,7 @@ Public MustInherit Class CBaseKsefParams
     Public KsefUrl As String = ""
     Public LoginToken As String = ""
     Public RefreshToken As CToken
-    Public X509Ceryficate As X509Certificate2
+    Public X509Certificate As X509Certificate2
 
     Public Sub New()
 

@@ -85,7 +85,7 @@ End Class
 ''' <summary>
 ''' Serves the fixed list given at construction instead of fetching from the service.
 ''' </summary>
-Public Class CCeryficateFetcher
+Public Class CCertificateFetcher
     Implements KSeF.Client.Core.Interfaces.Services.ICertificateFetcher
     Private _DefaultCertificateFetcher As KSeF.Client.Api.Services.Internal.DefaultCertificateFetcher
     Private _CryptographyClient As KSeF.Client.Clients.CryptographyClient

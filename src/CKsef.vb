@@ -58,7 +58,7 @@ Public Class CKsef
             If IsNothing(lCertificateList) Then
                 lFetcher = New KSeF.Client.Api.Services.Internal.DefaultCertificateFetcher(New CryptographyClient(lRestClient))
             Else
-                lFetcher = New CCeryficateFetcher(lCertificateList)
+                lFetcher = New CCertificateFetcher(lCertificateList)
             End If
             mvarCryptographyService = New CryptographyService(lFetcher)
             Await mvarCryptographyService.WarmupAsync()

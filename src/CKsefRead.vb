@@ -52,8 +52,8 @@ Public Class CKsefRead
                         If lDb.CurrentUser.XadesPersonalCertName = "" Then
                             Return New CResultError("Brak nazwy certyfikatu. Użytkownik " & lUserName & ", Ewidencja " & lEwidencja.Nazwa)
                         End If
-                        lKsefParams.X509Ceryficate = lDb.CurrentUser.GetXadesCertificate
-                        If IsNothing(lKsefParams.X509Ceryficate) Then
+                        lKsefParams.X509Certificate = lDb.CurrentUser.GetXadesCertificate
+                        If IsNothing(lKsefParams.X509Certificate) Then
                             Return New CResultError("Brak certyfikatu (" & lDb.CurrentUser.XadesPersonalCertName & "). Użytkownik " & lUserName & ", Ewidencja " & lEwidencja.Nazwa)
                         End If
                         lKsefParams.LoginType = CBaseKsefParams.ELoginType.UserXades
@@ -197,7 +197,7 @@ Public Class CKsefRead
                         Case CBaseKsefParams.ELoginType.Token
                             lResult = Await lKsef.AuthenticateByTokenAsync(lKsefParams.Nip, lKsefParams.LoginToken)
                         Case CBaseKsefParams.ELoginType.UserXades
-                            lResult = Await lKsef.AuthenticateByNipXAdESAsync(lKsefParams.Nip, lKsefParams.X509Ceryficate)
+                            lResult = Await lKsef.AuthenticateByNipXAdESAsync(lKsefParams.Nip, lKsefParams.X509Certificate)
                         Case Else
                             lResult = New CResultError("Nieznany typ logowania.")
                     End Select

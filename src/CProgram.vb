@@ -195,8 +195,8 @@ Public Class CProgram
 
                     Case CUser.EKsefLoginType.UserXades
                         If Db.CurrentUser.XadesPersonalCertName = "" Then App.ExitApp(EResultCode.UserBrakNazwyCertyfikatuXades)
-                        KsefReadParams.X509Ceryficate = Db.CurrentUser.GetXadesCertificate()
-                        If IsNothing(KsefReadParams.X509Ceryficate) Then App.ExitApp(EResultCode.UserBrakCertyfikatuXades)
+                        KsefReadParams.X509Certificate = Db.CurrentUser.GetXadesCertificate()
+                        If IsNothing(KsefReadParams.X509Certificate) Then App.ExitApp(EResultCode.UserBrakCertyfikatuXades)
 
                         KsefReadParams.LoginType = CBaseKsefParams.ELoginType.UserXades
 
@@ -319,7 +319,7 @@ Public Class CProgram
     ''' </summary>
     Private Function GetLogOnInfo(ByRef lLogOnInfo As CLogOnInfo) As CBaseResult
         Dim RegPath As String = "SOFTWARE\AlreTra\AlreTra Księgowość SM/WM\MainConfig"
-        Dim Reg As New CRegistry(CRegistry.eRegistryTree.CurrenUser)
+        Dim Reg As New CRegistry(CRegistry.eRegistryTree.CurrentUser)
         Try
             lLogOnInfo.ComputerName = Reg.GetKeyValueIfExist(RegPath, "Computer")
             lLogOnInfo.ServerName = Reg.GetKeyValueIfExist(RegPath, "Server")
@@ -422,7 +422,7 @@ Public Class CProgram
                         Case CBaseKsefParams.ELoginType.Token
                             Ret = Await Ksef.AuthenticateByTokenAsync(lKsefParams.Nip, lKsefParams.LoginToken)
                         Case CBaseKsefParams.ELoginType.UserXades
-                            Ret = Await Ksef.AuthenticateByNipXAdESAsync(lKsefParams.Nip, lKsefParams.X509Ceryficate)
+                            Ret = Await Ksef.AuthenticateByNipXAdESAsync(lKsefParams.Nip, lKsefParams.X509Certificate)
                         Case Else
                             Ret = New CResultError("Nieznany typ logowania.")
                     End Select

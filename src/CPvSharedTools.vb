@@ -75,7 +75,7 @@ Public Class CPvSharedTools
   Public Shared Function GetLogOnInfo(ByRef lLogOnInfo As CLogOnInfo) As CBaseResult
     Dim xSubKey = "SOFTWARE\AlreTra\AlreTra Księgowość SM/WM\MainConfig"
 
-    Dim aRegistry = New CRegistry(CRegistry.eRegistryTree.CurrenUser)
+    Dim aRegistry = New CRegistry(CRegistry.eRegistryTree.CurrentUser)
     Try
       lLogOnInfo.ComputerName = aRegistry.GetKeyValueIfExist(xSubKey, "Computer")
       lLogOnInfo.ServerName = aRegistry.GetKeyValueIfExist(xSubKey, "Server")

@@ -7,10 +7,10 @@ Public Class CRegistry
 
     Public Enum eRegistryTree
         LocalMachine = 0
-        CurrenUser = 1
+        CurrentUser = 1
     End Enum
 
-    Private mvarRegistryTree As eRegistryTree = eRegistryTree.CurrenUser
+    Private mvarRegistryTree As eRegistryTree = eRegistryTree.CurrentUser
     Friend Sub New(lRegistryTree As eRegistryTree)
         mvarRegistryTree = lRegistryTree
     End Sub
@@ -26,7 +26,7 @@ Public Class CRegistry
             Select Case mvarRegistryTree
                 Case eRegistryTree.LocalMachine
                     lRegKey = Registry.LocalMachine.CreateSubKey(lStrSubKeyName)
-                Case eRegistryTree.CurrenUser
+                Case eRegistryTree.CurrentUser
                     lRegKey = Registry.CurrentUser.CreateSubKey(lStrSubKeyName)
             End Select
             If Not IsNothing(lRegKey) Then
@@ -48,28 +48,28 @@ Public Class CRegistry
     ''' </summary>
     Private Function GetKeyValue_(lStrSubKeyName As String, lStrValueName As String, ByRef lObjRetValue As Object, lObjDefaultValue As Object) As CRet
         Dim lRegKey As RegistryKey = Nothing
-        Dim lStrError As New CRet
+        Dim lRet As New CRet
         Try
             Select Case mvarRegistryTree
                 Case eRegistryTree.LocalMachine
                     lRegKey = Registry.LocalMachine.CreateSubKey(lStrSubKeyName)
-                Case eRegistryTree.CurrenUser
+                Case eRegistryTree.CurrentUser
                     lRegKey = Registry.CurrentUser.CreateSubKey(lStrSubKeyName)
             End Select
             If Not IsNothing(lRegKey) Then
                 lObjRetValue = lRegKey.GetValue(lStrValueName)
             Else
                 lObjRetValue = lObjDefaultValue
-                lStrError = New CRet(False, "Nie można odczytać warości: '" & lStrValueName & "' z klucza: '" & lStrSubKeyName & "'")
+                lRet = New CRet(False, "Nie można odczytać warości: '" & lStrValueName & "' z klucza: '" & lStrSubKeyName & "'")
             End If
         Catch ex As Exception
             lObjRetValue = lObjDefaultValue
-            lStrError = New CRet(False, "Nie można odczytać warości: '" & lStrValueName & "' z klucza: '" & lStrSubKeyName & "'")
+            lRet = New CRet(False, "Nie można odczytać warości: '" & lStrValueName & "' z klucza: '" & lStrSubKeyName & "'")
         Finally
             If Not IsNothing(lRegKey) Then lRegKey.Close()
             If IsNothing(lObjRetValue) Then lObjRetValue = lObjDefaultValue
         End Try
-        Return lStrError
+        Return lRet
     End Function
 
     ''' <summary>
@@ -83,7 +83,7 @@ Public Class CRegistry
             Select Case mvarRegistryTree
                 Case eRegistryTree.LocalMachine
                     lRegKey = Registry.LocalMachine.OpenSubKey(lStrSubKeyName, False)
-                Case eRegistryTree.CurrenUser
+                Case eRegistryTree.CurrentUser
                     lRegKey = Registry.CurrentUser.OpenSubKey(lStrSubKeyName, False)
             End Select
             If Not IsNothing(lRegKey) Then
@@ -108,7 +108,7 @@ Public Class CRegistry
             Select Case mvarRegistryTree
                 Case eRegistryTree.LocalMachine
                     lRegKey = Registry.LocalMachine.CreateSubKey(lStrSubKeyName)
-                Case eRegistryTree.CurrenUser
+                Case eRegistryTree.CurrentUser
                     lRegKey = Registry.CurrentUser.CreateSubKey(lStrSubKeyName)
             End Select
             If Not IsNothing(lRegKey) Then
