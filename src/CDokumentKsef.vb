@@ -97,7 +97,7 @@ Public Class CDokumentKsef
     End Function
 
     Protected Overrides Function TableName() As String
-        Return "tbDokumentyKsef"
+        Return TB_DOKUMENTY_KSEF
     End Function
 
     Protected Overrides Sub SetSqlFields(ByRef lTbFields As Specialized.StringCollection)
@@ -297,7 +297,7 @@ Public Class CDokumentKsef
             End Get
         End Property
         Protected Overrides Function TableName() As String
-            Return "tbDokumentyKsefThirdSubjects"
+            Return TB_DOKUMENTY_KSEF_THIRD_SUBJECTS
         End Function
         ''' <summary>
         ''' Each item is loaded on its own by Id, one query per row.
@@ -335,7 +335,7 @@ Public Class CDokumentKsef
                 MyBase.New(lObjParent)
             End Sub
             Protected Overrides Function TableName() As String
-                Return "tbDokumentyKsefThirdSubjects"
+                Return TB_DOKUMENTY_KSEF_THIRD_SUBJECTS
             End Function
 
             Protected Overrides Sub SetSqlFields(ByRef lTbFields As Specialized.StringCollection)

@@ -121,14 +121,13 @@ Public Class CProgram
             ' This path always reads in the buyer context.
             Dim lRet As CBaseResult = KsefRead.KsefReadAllEw(OkresEw, UserName, UserPwd, CDokumentKsef.EKontekst.Nabywca, DataOd, DataDo)
 
-            ' Results are shown in a message box, so the process waits until the user closes
-            ' it. Exit codes 0 and 999 equal EResultCode.Ok and OtherError.
+            ' Results are shown in a message box, so the process waits until the user closes it.
             If lRet.BResult Then
                 MsgBox("Pobieranie zakończone. " & lRet.Description, vbInformation Or vbOKOnly, "Pobieranie")
-                Environment.Exit(0)
+                Environment.Exit(EResultCode.Ok)
             Else
                 MsgBox("Pobieranie zakończone błędem. " & Environment.NewLine & lRet.Description, vbExclamation Or vbOKOnly, "Pobieranie")
-                Environment.Exit(999)
+                Environment.Exit(EResultCode.OtherError)
             End If
 
         ElseIf Akcja = "KsefReadEw" Then

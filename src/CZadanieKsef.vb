@@ -55,7 +55,7 @@ Public Class CZadanieKsef
     End Sub
 
     Protected Overrides Function TableName() As String
-        Return "tbZadaniaKsef"
+        Return TB_ZADANIA_KSEF
     End Function
 
     Public Overrides Function FriendName() As String
@@ -176,7 +176,7 @@ Public Class CZadanieKsef
             End Get
         End Property
         Protected Overrides Function TableName() As String
-            Return "tbDokumentyZadaniaKsef"
+            Return TB_DOKUMENTY_ZADANIA_KSEF
         End Function
 
         Protected Overrides Function GetDbObjectItem(lIntId As Integer, lObjParent As CBaseDbObject) As CBaseDbObject
@@ -188,7 +188,7 @@ Public Class CZadanieKsef
 
         Public Class CDokumentZadaniaKsef
             Inherits CBaseDbObject
-            Public RodzajDokumentu As CZadanieKsef.CDokumentyZadaniaKsef.CDokumentZadaniaKsef.ERodzajDokumentu = 0
+            Public RodzajDokumentu As ERodzajDokumentu = ERodzajDokumentu.None
             ''' <summary>
             ''' Stays -1 until a document Id is assigned.
             ''' </summary>
@@ -208,7 +208,7 @@ Public Class CZadanieKsef
                 DokumentSprzedazy = 2
             End Enum
             Protected Overrides Function TableName() As String
-                Return "tbDokumentyZadaniaKsef"
+                Return TB_DOKUMENTY_ZADANIA_KSEF
             End Function
 
             Public Overrides Function FriendName() As String
