@@ -117,10 +117,7 @@ Public MustInherit Class CBaseDbObject
   ''' Overrides may map errors differently per action.
   ''' </summary>
   Protected Overridable Function OnDbError(lObjException As Exception, lDbAction As DbAction) As CRet
-    Dim lRet As CRet
-    lRet = New CRet(False, lObjException.Message)
-
-    Return lRet
+    Return New CRet(False, lObjException.Message)
   End Function
 
   Protected Overridable Sub OnProgress(lPercent As Integer, lStrStatusText As String, lStrWindowTitle As String)
@@ -307,8 +304,6 @@ Public MustInherit Class CBaseDbObject
     Dim lCmd As Microsoft.Data.SqlClient.SqlCommand
     Dim lInt32Result As Integer = 0
 
-    Const CComponentName As String = "CBaseDbObject.GetNewMaxId"
-
     lCmd = mvarDb.CreateCommand
 
     ' lStrWhere follows the table name directly, so it must start with WHERE or be empty.
@@ -331,9 +326,6 @@ Public MustInherit Class CBaseDbObject
     Dim lCmd As Microsoft.Data.SqlClient.SqlCommand
     Dim lInt32Result As Integer = 0
 
-    Const CComponentName As String = "CBaseDbObject.GetNewMinId"
-
-    lInt32Result = -1
     lCmd = mvarDb.CreateCommand
 
     lCmd.CommandText = "SELECT ISNULL(MIN(" & lStrFieldName & "), 0) As MinId FROM " & TableName() & " " & lStrWhere
@@ -352,8 +344,6 @@ Public MustInherit Class CBaseDbObject
   End Function
 
   Public Function Fill(ByVal lInt32Id As Integer) As CRet
-    Const CComponentName As String = "CBaseDbObject.Fill"
-
     Dim lObjDataRow As DataRow
     Dim lObjDataTable As DataTable
     Dim lObjCmd As New Microsoft.Data.SqlClient.SqlCommand
@@ -390,8 +380,6 @@ Public MustInherit Class CBaseDbObject
   End Function
 
   Public Function FillByField(ByVal lStrFieldName As String, ByVal lObjFieldValue As Object) As CRet
-    Const CComponentName As String = "CBaseDbObject.FillByField"
-
     Dim lObjDataRow As DataRow
     Dim lObjDataTable As DataTable
     Dim lObjCmd As New Microsoft.Data.SqlClient.SqlCommand
@@ -433,8 +421,6 @@ Public MustInherit Class CBaseDbObject
   End Function
 
   Public Function FillByFields(ByVal lFieldsNames() As String, ByVal lFieldsValues() As Object) As CRet
-    Const CComponentName As String = "CBaseDbObject.FillByFields"
-
     Dim lObjDataRow As DataRow
     Dim lObjDataTable As DataTable
     Dim lObjCmd As New Microsoft.Data.SqlClient.SqlCommand
@@ -485,8 +471,6 @@ Public MustInherit Class CBaseDbObject
   End Function
 
   Public Function FillByParent(lStrParentIdFieldName As String) As CRet
-    Const CComponentName As String = "CBaseDbObject.FillByParent"
-
     Dim lObjDataRow As DataRow
     Dim lObjDataTable As DataTable
     Dim lObjCmd As New Microsoft.Data.SqlClient.SqlCommand
@@ -542,8 +526,6 @@ Public MustInherit Class CBaseDbObject
   End Function
 
   Public Function FillByAny(ByVal lStrWhere As String) As CRet
-    Const CComponentName As String = "CBaseDbObject.FillByAny"
-
     Dim lObjDataRow As DataRow
     Dim lObjDataTable As DataTable
     Dim lObjCmd As New Microsoft.Data.SqlClient.SqlCommand
@@ -598,8 +580,6 @@ Public MustInherit Class CBaseDbObject
   End Function
 
   Public Overridable Function Save() As CRet
-    Const CComponentName As String = "CBaseDbObject.Save"
-
     Dim lObjCmd As Microsoft.Data.SqlClient.SqlCommand
     Dim lRet As CRet
     ' Keeps the timestamp from before this Save so it can be put back if AfterUpdate fails.
@@ -678,11 +658,9 @@ Public MustInherit Class CBaseDbObject
   End Function
 
   Public Overridable Function Delete() As CRet
-    Const CComponentName As String = "CBaseDbObject.Delete"
-
     Dim lObjCmd As Microsoft.Data.SqlClient.SqlCommand
     Dim lSqlCommandType As SqlCommandType
-    Dim lRet As New CRet
+    Dim lRet As CRet
 
     lRet = Validate(eValidateType.Delete)
     If Not lRet.BResult Then
@@ -729,8 +707,6 @@ Public MustInherit Class CBaseDbObject
   End Function
 
   Protected Function SaveBinaryData(lStrFieldName As String, ByRef lBinaryData() As Byte) As CRet
-    Dim lRet As New CRet
-
     ' Binary fields need an existing row, so Save must run first.
     If Me.Id = 0 Then
       Return New CRet(False, "Obiekt jeszcze nie jest zapisany!")
@@ -744,17 +720,15 @@ Public MustInherit Class CBaseDbObject
     ' Nothing writes SQL NULL. This update does not touch UpDateTime, so the concurrency stamp is
     ' unchanged.
     If Not IsNothing(lBinaryData) Then
-      lCommand.Parameters.Add(New CSqlCommand.CSqlParameter("@" & lStrFieldName & "", lBinaryData))
+      lCommand.Parameters.Add(New CSqlCommand.CSqlParameter("@" & lStrFieldName, lBinaryData))
     Else
-      lCommand.Parameters.Add(New CSqlCommand.CSqlParameter("@" & lStrFieldName & "", System.Data.SqlTypes.SqlBinary.Null))
+      lCommand.Parameters.Add(New CSqlCommand.CSqlParameter("@" & lStrFieldName, System.Data.SqlTypes.SqlBinary.Null))
     End If
 
     Return mvarDb.ExecuteNonQuerySqlCommand(lCommand)
   End Function
 
   Protected Function LoadBinaryData(lStrFieldName As String, ByRef lBinaryData() As Byte) As CRet
-    Dim lRet As New CRet
-
     If Me.Id = 0 Then
       Return New CRet(False, "Obiekt jeszcze nie jest zapisany!")
     End If

@@ -87,8 +87,6 @@ End Class
 ''' </summary>
 Public Class CCertificateFetcher
     Implements KSeF.Client.Core.Interfaces.Services.ICertificateFetcher
-    Private _DefaultCertificateFetcher As KSeF.Client.Api.Services.Internal.DefaultCertificateFetcher
-    Private _CryptographyClient As KSeF.Client.Clients.CryptographyClient
     Private _CertificateList As ICollection(Of KSeF.Client.Core.Models.Certificates.PemCertificateInfo)
 
     Public Sub New(lCertificateList As ICollection(Of KSeF.Client.Core.Models.Certificates.PemCertificateInfo))

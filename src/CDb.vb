@@ -289,7 +289,6 @@ Public Class CDb
     End Function
 
     Friend Function FillDataTable(lObjSqlCommand As CSqlCommand, ByRef lObjDataTable As DataTable) As CRet
-        Dim lObjRet As New CRet
         Dim lObjSqlCmd As SqlCommand
 
         lObjSqlCmd = CreateCommand()

@@ -4,9 +4,7 @@ Public Class CDokumentKsefCreator
     ''' Copies one downloaded summary into a new CDokumentKsef bound to lDb. Nothing is saved here.
     ''' </summary>
     Public Shared Function Create(lInvoiceSummary As KSeF.Client.Core.Models.Invoices.InvoiceSummary, lDb As CDb) As CDokumentKsef
-        Dim lRet As CDokumentKsef = Nothing
-
-        lRet = New CDokumentKsef(lDb)
+        Dim lRet As New CDokumentKsef(lDb)
 
         With lInvoiceSummary
             ' Buyer, its Identifier, Seller and FormCode are read without null checks, so the

@@ -21,7 +21,6 @@ Public Class CEwidencja
     ''' </summary>
     Public Shared Function Create(lLogOnInfo As CLogOnInfo, lSymbolEwidencji As String, lRok As Integer) As CEwidencja
         Dim lObjDb As New CDb
-        Dim lRet As New CRet
         If lObjDb.OpenSqlConnection(lLogOnInfo).BResult Then
             Dim lObjCmd As New CSqlCommand
             lObjCmd.Command = "SELECT E.Symbol, E.Nazwa, E.Miejscowosc, E.Ulica, E.Poczta, E.Telefon, E.Email, E.Nip, OE.Rok"

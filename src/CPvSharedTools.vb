@@ -101,9 +101,7 @@ Public Class CPvSharedTools
     Dim aColEwidencje As New List(Of CEwidencja)
 
     Dim aDb As New CDb
-    Dim xRet As New CRet
-
-    xRet = aDb.OpenSqlConnection(lLogOnInfo)
+    Dim xRet = aDb.OpenSqlConnection(lLogOnInfo)
     If xRet.BResult Then
       Dim aCmd = New CSqlCommand
       aCmd.Command = "SELECT E.Symbol, E.Nazwa, E.Miejscowosc, E.Ulica, E.Poczta, E.Telefon, E.Email, E.Nip, OE.Rok"

@@ -52,9 +52,7 @@ Public Class CSqlCommand
     ''' the same clause.
     ''' </summary>
     Friend Function GetSqlCommandText() As String
-        Dim lStrCmd As String = ""
-
-        lStrCmd = Command
+        Dim lStrCmd As String = Command
         If Trim(From) <> "" Then
             If InStr(UCase(From), "FROM") = 0 Then
                 lStrCmd += " FROM " + Trim(From)

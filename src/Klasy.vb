@@ -22,10 +22,6 @@ Public Class CTest
   ''' </summary>
   Private Async Sub LoginXades()
     Dim a = CKsefUtils.GetCertificatesFromStore(StoreLocation.CurrentUser, "Test")
-    For Each xCertyfikat In a
-
-    Next
-
     If a.Count > 0 Then
       Dim xCertyfikat = a.Item(0)
       Dim aKsef As New CKsef(AddressOf WriteToLog)
